@@ -267,15 +267,15 @@ Public Class ServiceTasks
 
     Public Sub Add(taskInfo As Dictionary(Of String, String), Optional start As Boolean = True)
         ' Both the "Type" and "Name" keys are required; the Type value must match an enum
-        ' member's name, such as the text of ServiceTaskTypeEnum.dbSync.
+        ' member's name, such as the text of ServiceTaskTypeEnum.dbSync or SyncTask.
         If taskInfo.ContainsKey("Type") AndAlso taskInfo.ContainsKey("Name") Then
             Dim task As Service.ServiceTask
             Select Case taskInfo("Type")
-                Case $"{Service.ServiceTask.ServiceTaskTypeEnum.dbSync}"
+                Case $"{Service.ServiceTask.ServiceTaskTypeEnum.dbSync}", $"{Service.ServiceTask.ServiceTaskTypeEnum.SyncTask}"
                     task = New DbSyncServiceTask(taskInfo("Name"), taskInfo)
                     Add(task, start)
                     WriteInfoLog($"taskParam:{task.TaskName}  {task.TaskStatus} {task.TaskType}")
-                Case $"{Service.ServiceTask.ServiceTaskTypeEnum.watchFile}"
+                Case $"{Service.ServiceTask.ServiceTaskTypeEnum.watchFile}", $"{Service.ServiceTask.ServiceTaskTypeEnum.FileTask}"
                     task = New ListenJsonFileServiceTask(taskInfo("Name"), taskInfo)
                     Add(task, start)
                 Case Else

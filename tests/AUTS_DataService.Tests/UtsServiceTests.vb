@@ -1,0 +1,54 @@
+Imports System.Reflection
+
+Public Class UtsServiceTests
+    ''' <summary>
+    ''' Sends a command and reads packets until its answer, past the UploadTaskStatus that the
+    ''' service pushes.
+    ''' </summary>
+    Private Shared Function Ask(client As TcpClient, packet As UtsWebPacket, cmd As UtsWebPacket.Commands, param As String) As String
+        Dim request = packet.FillPacket(cmd, Text.Encoding.UTF8.GetBytes(param))
+        client.GetStream().Write(request, 0, request.Length)
+        Dim reader As New BinaryReader(client.GetStream())
+        Do
+            Dim head = reader.ReadBytes(6)
+            Dim answer = head.Concat(reader.ReadBytes(BitConverter.ToUInt16(head, 2))).ToArray
+            Assert.True(packet.CheckPacket(answer))
+            If answer(5) = cmd Then
+                Assert.Equal(request(1), answer(1))
+                Return Text.Encoding.UTF8.GetString(answer, 6, answer.Length - 6)
+            End If
+        Loop
+    End Function
+
+    <Fact>
+    Public Sub Service_AnswersOverTcpAndKeepsItsTasks()
+        UtsDb.LocalConnString = TestDb.NewLocalConnString()
+        Dim settingsPath = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "ServiceSettings.xml")
+        File.Delete(settingsPath)
+        Dim service As New UtsService
+        Dim flags = BindingFlags.NonPublic Or BindingFlags.Instance
+        GetType(UtsService).GetMethod("OnStart", flags).Invoke(service, {New String() {}})
+        Try
+            Using client As New TcpClient("127.0.0.1", CInt(Configuration.ConfigurationManager.AppSettings("ServicePort")))
+                Dim packet As New UtsWebPacket
+                Assert.Contains("""Name"":""F1""", Ask(client, packet, UtsWebPacket.Commands.AddServiceTask, "{""Type"":""watchFile"",""Name"":""F1"",""Interval"":""60"",""Path"":""/tmp/f1""}"))
+                Dim list = Ask(client, packet, UtsWebPacket.Commands.GetServiceTask, "")
+                Assert.Contains("DbSync_Default", list)
+                Assert.Contains("F1", list)
+                Assert.StartsWith("Error:", Ask(client, packet, UtsWebPacket.Commands.StartServiceTask, "X"))
+
+                Assert.Equal("", Ask(client, packet, UtsWebPacket.Commands.UploadAppStatus, "{""Name"":""App1"",""Status"":""Started"",""Version"":""2""}"))
+                Assert.Contains("{""Name"":""App1"",""ProjectName"":"""",""StationName"":"""",""TestPlan"":"""",""Version"":""2"",""Status"":""Started""}", Ask(client, packet, UtsWebPacket.Commands.GetAppStatus, ""))
+
+                ' A packet with a bad check value is dropped; the next one is answered.
+                Dim bad = packet.FillPacket(UtsWebPacket.Commands.Heartbeat, New Byte() {})
+                bad(4) = CByte((bad(4) + 1) And &HFF)
+                client.GetStream().Write(bad, 0, bad.Length)
+                Assert.Equal("1", Ask(client, packet, UtsWebPacket.Commands.Heartbeat, ""))
+            End Using
+        Finally
+            GetType(UtsService).GetMethod("OnStop", flags).Invoke(service, Nothing)
+        End Try
+        Assert.Contains("<TaskName>F1</TaskName>", File.ReadAllText(settingsPath))
+    End Sub
+End Class
