@@ -168,7 +168,11 @@ Public Class UtsService
         Dim param = Text.Encoding.UTF8.GetBytes(JsonConvert.SerializeObject(_tasks.GetAllTasksParam))
         SyncLock _clients
             For Each client In _clients
-                Send(client, _packet.FillPacket(UtsWebPacket.Commands.UploadTaskStatus, param))
+                Try
+                    Send(client, _packet.FillPacket(UtsWebPacket.Commands.UploadTaskStatus, param))
+                Catch ex As Exception
+                    ServiceLog.WriteWarningLog($"UploadTaskStatus Error:{ex.Message}")
+                End Try
             Next
         End SyncLock
     End Sub

@@ -1,9 +1,6 @@
 ' Stand-in for the UTS_Core library: the database executor and SQL text builders that
 ' AUTS_DataService calls. The remote side is MySQL (MySql.Data), the local side SQLite
 ' (Mono.Data.Sqlite).
-Imports System.Data.Common
-Imports Mono.Data.Sqlite
-Imports MySql.Data.MySqlClient
 
 Namespace Database
 
@@ -36,7 +33,7 @@ Namespace Database
         Public ReadOnly Property CmdHelper As CmdHelper
 
         ''' <summary>
-        ''' The executor's own command; Execute* run it and then clear its parameters.
+        ''' The executor's own command; Execute* run it.
         ''' </summary>
         Public ReadOnly Property Command As DbCommand
 
@@ -73,54 +70,47 @@ Namespace Database
             Return cmd
         End Function
 
-        Private Function Prepare(sql As String) As DbCommand
+        ''' <summary>
+        ''' Runs sql on the executor's own Command, then clears its parameters.
+        ''' </summary>
+        Private Function Run(Of T)(sql As String, execute As Func(Of DbCommand, T)) As T
             Command.CommandText = sql
             Command.Transaction = _trans
-            Return Command
+            Try
+                Return execute(Command)
+            Finally
+                Command.Parameters.Clear()
+            End Try
         End Function
 
         Public Function ExecuteNonQuery(sql As String) As Integer
-            Try
-                Return Prepare(sql).ExecuteNonQuery()
-            Finally
-                Command.Parameters.Clear()
-            End Try
+            Return Run(sql, Function(cmd) cmd.ExecuteNonQuery())
         End Function
 
         Public Function ExecuteScalar(sql As String) As Object
-            Try
-                Return Prepare(sql).ExecuteScalar()
-            Finally
-                Command.Parameters.Clear()
-            End Try
+            Return Run(sql, Function(cmd) cmd.ExecuteScalar())
         End Function
 
         Public Function ExecuteReader(sql As String) As DbDataReader
-            Try
-                Return Prepare(sql).ExecuteReader()
-            Finally
-                Command.Parameters.Clear()
-            End Try
+            Return Run(sql, Function(cmd) cmd.ExecuteReader())
         End Function
 
         ''' <summary>
         ''' withKey fills with key and schema information (MaxLength, AllowDBNull, AutoIncrement).
         ''' </summary>
         Public Function ExecuteDataTable(sql As String, Optional withKey As Boolean = False) As DataTable
-            Dim dt As New DataTable
-            Dim adapter As DbDataAdapter
-            If DatabaseType = DbTypeEnum.Mysql Then
-                adapter = New MySqlDataAdapter(Prepare(sql))
-            Else
-                adapter = New SqliteDataAdapter(Prepare(sql))
-            End If
-            If withKey Then adapter.MissingSchemaAction = MissingSchemaAction.AddWithKey
-            Try
-                adapter.Fill(dt)
-            Finally
-                Command.Parameters.Clear()
-            End Try
-            Return dt
+            Return Run(sql, Function(cmd)
+                                Dim dt As New DataTable
+                                Dim adapter As DbDataAdapter
+                                If DatabaseType = DbTypeEnum.Mysql Then
+                                    adapter = New MySqlDataAdapter(cmd)
+                                Else
+                                    adapter = New SqliteDataAdapter(cmd)
+                                End If
+                                If withKey Then adapter.MissingSchemaAction = MissingSchemaAction.AddWithKey
+                                adapter.Fill(dt)
+                                Return dt
+                            End Function)
         End Function
     End Class
 

@@ -1,9 +1,6 @@
 ' Stand-in for the UTS_Core library: the local test record helpers that JsonFileListen calls.
 ' Project and station indexes come from the local copies of the private database's
 ' ProjectList and StationList, which the sync brings down.
-Imports MySql.Data.MySqlClient
-Imports UTS_Core.Database
-Imports UTS_Core.UTSModule.DbTableModel.LocalPrivate
 
 Namespace UTSModule.DbConnect
 

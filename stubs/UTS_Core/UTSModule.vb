@@ -1,7 +1,5 @@
 ' Stand-in for the UTS_Core library: settings, table models, the service task base and the
 ' status enums that AUTS_DataService calls. Settings come from the program's appSettings.
-Imports System.Configuration
-Imports UTS_Core.Database
 
 Namespace UTSModule
 

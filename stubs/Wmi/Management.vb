@@ -1,7 +1,6 @@
 ' Stand-in for WMI's System.Management: a searcher whose Get gives one ManagementObject per
 ' network adapter, read from System.Net.NetworkInformation. Only the properties that
 ' ServiceConfig reads are filled: IPEnabled, MACAddress and IpAddress.
-Imports System.Net.NetworkInformation
 
 Namespace System.Management
 

@@ -1,4 +1,3 @@
-Imports System.Xml.Serialization
 
 Public Class ServiceTasksTests
     Private Shared Function Info(ParamArray pairs() As String) As Dictionary(Of String, String)
