@@ -146,8 +146,10 @@ Public Class UtsService
                 client.Close()
             Next
         End SyncLock
-        _tasks.StopAllTasks()
-        SaveSettings()
+        SyncLock _tasks
+            _tasks.StopAllTasks()
+            SaveSettings()
+        End SyncLock
         ServiceLog.WriteInfoLog("Service Stop!")
     End Sub
 
@@ -249,11 +251,14 @@ Public Class UtsService
                 Dim sn = packet(UtsWebPacket.PacketBits.SerialNumber)
                 Dim cmd = packet(UtsWebPacket.PacketBits.Command)
                 Dim reply As String
-                Try
-                    reply = RunCommand(client, sn, cmd, Text.Encoding.UTF8.GetString(packet, 6, packet.Length - 6))
-                Catch ex As Exception
-                    reply = $"Error:{ex.Message}"
-                End Try
+                ' One command at a time: the clients share the task list.
+                SyncLock _tasks
+                    Try
+                        reply = RunCommand(client, sn, cmd, Text.Encoding.UTF8.GetString(packet, 6, packet.Length - 6))
+                    Catch ex As Exception
+                        reply = $"Error:{ex.Message}"
+                    End Try
+                End SyncLock
                 Send(client, _packet.FillPacket(sn, cmd, Text.Encoding.UTF8.GetBytes(reply)))
             End While
         Catch ex As Exception
@@ -273,6 +278,14 @@ Public Class UtsService
         Return task
     End Function
 
+    ''' <summary>
+    ''' The parameters of one task as JSON, or of all tasks when name is empty.
+    ''' </summary>
+    Private Function TaskParams(name As String) As String
+        If name = "" Then Return JsonConvert.SerializeObject(_tasks.GetAllTasksParam)
+        Return JsonConvert.SerializeObject(_tasks.GetTaskParams(name))
+    End Function
+
     Private Function RunCommand(client As TcpClient, sn As Byte, cmd As Byte, param As String) As String
         Dim info As Dictionary(Of String, String)
         Select Case CType(cmd, UtsWebPacket.Commands)
@@ -287,28 +300,25 @@ Public Class UtsService
             Case UtsWebPacket.Commands.AddServiceTask
                 info = JsonConvert.DeserializeObject(Of Dictionary(Of String, String))(param)
                 _tasks.Add(info)
-                Return JsonConvert.SerializeObject(_tasks.GetTaskParams(info("Name")))
+                Return TaskParams(info("Name"))
             Case UtsWebPacket.Commands.DelServiceTask
                 _tasks.RemoveAt(param)
                 Return param
             Case UtsWebPacket.Commands.GetServiceTask
-                If param = "" Then Return JsonConvert.SerializeObject(_tasks.GetAllTasksParam)
-                Return JsonConvert.SerializeObject(_tasks.GetTaskParams(param))
+                Return TaskParams(param)
             Case UtsWebPacket.Commands.SetServiceTask
                 info = JsonConvert.DeserializeObject(Of Dictionary(Of String, String))(param)
                 _tasks.SetTaskParams(info("Name"), info)
-                Return JsonConvert.SerializeObject(_tasks.GetTaskParams(info("Name")))
-            Case UtsWebPacket.Commands.StartServiceTask, UtsWebPacket.Commands.StopServiceTask, UtsWebPacket.Commands.RestartServiceTask
-                Select Case CType(cmd, UtsWebPacket.Commands)
-                    Case UtsWebPacket.Commands.StartServiceTask
-                        If param = "" Then _tasks.StartAllTasks() Else _tasks.StartTask(param)
-                    Case UtsWebPacket.Commands.StopServiceTask
-                        If param = "" Then _tasks.StopAllTasks() Else _tasks.StopTask(param)
-                    Case Else
-                        If param = "" Then _tasks.RestartAllTasks() Else _tasks.RestartTask(param)
-                End Select
-                If param = "" Then Return JsonConvert.SerializeObject(_tasks.GetAllTasksParam)
-                Return JsonConvert.SerializeObject(_tasks.GetTaskParams(param))
+                Return TaskParams(info("Name"))
+            Case UtsWebPacket.Commands.StartServiceTask
+                If param = "" Then _tasks.StartAllTasks() Else _tasks.StartTask(param)
+                Return TaskParams(param)
+            Case UtsWebPacket.Commands.StopServiceTask
+                If param = "" Then _tasks.StopAllTasks() Else _tasks.StopTask(param)
+                Return TaskParams(param)
+            Case UtsWebPacket.Commands.RestartServiceTask
+                If param = "" Then _tasks.RestartAllTasks() Else _tasks.RestartTask(param)
+                Return TaskParams(param)
             Case UtsWebPacket.Commands.UploadFile
                 info = JsonConvert.DeserializeObject(Of Dictionary(Of String, String))(param)
                 Dim filePath = FileTask(info("Name")).FilePath
