@@ -1,5 +1,3 @@
-Imports System.IO
-
 ''' <summary>
 ''' The service's log: one line with time and level per write, appended to AUTS_DataService.log
 ''' beside the exe. Tasks write from their own threads, so a write is locked. Lines below LogType
