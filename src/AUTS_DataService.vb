@@ -296,7 +296,9 @@ Public Class JsonFileListen
 
         ServiceLog.WriteInfoLog($"FileListen Begin Read Text String!")
 
-        Using sr As StreamReader = New StreamReader(path)
+        ' The file is also opened for writing and is emptied through this handle, which shares
+        ' it for reading only, so no record can be appended between the last read and the clear.
+        Using sr As StreamReader = New StreamReader(New FileStream(path, FileMode.Open, FileAccess.ReadWrite, FileShare.Read))
             ' Peek returns -1 at the end of the stream, and ReadLine strips the line break.
             While sr.Peek() <> -1
 
@@ -306,10 +308,15 @@ Public Class JsonFileListen
                     Continue While
                 End If
 
-                ' Every backslash is doubled so a raw backslash, such as one in a Windows
-                ' path, is kept literally. For example, C:\a becomes "C:\\a" in the JSON text
-                ' and parses back to C:\a.
-                jsonString = jsonString.Replace("\", "\\")
+                ' A line that is not valid JSON as written gets every backslash doubled, so a
+                ' raw backslash, such as one in a Windows path, is kept literally. For example,
+                ' C:\a becomes "C:\\a" in the JSON text and parses back to C:\a. A valid line keeps
+                ' its escapes.
+                Try
+                    JsonConvert.DeserializeObject(jsonString)
+                Catch ex As JsonException
+                    jsonString = jsonString.Replace("\", "\\")
+                End Try
 
                 Dim jsonDict As Dictionary(Of String, String)
                 Try
@@ -416,12 +423,11 @@ Public Class JsonFileListen
 
             End While
 
+            ServiceLog.WriteInfoLog($"FileListen Begin Clear!")
+            '清空文件
+            sr.BaseStream.SetLength(0)
             sr.Close()
         End Using
-
-        ServiceLog.WriteInfoLog($"FileListen Begin Clear!")
-        '清空文件
-        File.WriteAllText(path, String.Empty)
 
         ServiceLog.WriteInfoLog($"FileListen Success!")
         Return True
@@ -494,17 +500,18 @@ Public Class ListenJsonFileServiceTask
             ' Each pass opens its own local connection and transaction, which ReadFile uses
             ' for every lookup, table creation and insert.
             Using localDb As New DbExecutor(UtsDb.LocalDbType, UtsDb.LocalConnString)
-                localDb.Open()
-                localDb.BeginTransaction()
-                ' ReadFile errors, such as a missing file, are only logged. The transaction is
-                ' still committed, so rows inserted before the error are kept.
+                ' Errors, such as a missing file or a local database that cannot be opened, are
+                ' only logged. The transaction is committed only when ReadFile succeeds, so rows
+                ' inserted before an error are rolled back when the connection closes.
                 Try
+                    localDb.Open()
+                    localDb.BeginTransaction()
                     Me._jsonFile.ReadFile(localDb, Me.FilePath)
+                    ' The commit comes after ReadFile has already emptied the file.
+                    localDb.CommitTransaction()
                 Catch ex As Exception
                     ServiceLog.WriteErrorLog($"_jsonFile.ReadFile TaskName:{TaskName},ListenJsonFile Error:{ex.Message}")
                 End Try
-                ' The commit comes after ReadFile has already emptied the file.
-                localDb.CommitTransaction()
                 localDb.Close()
             End Using
 

@@ -79,8 +79,8 @@ Public Class UtsAppManager
                 WriteDebugLog($"{appName} Add!")
                 _appDic.Add(appName, New UtsApp)
             End If
+            Return _appDic(appName)
         End SyncLock
-        Return _appDic(appName)
     End Function
 
     Public Function GetAllApps() As List(Of UtsApp)
@@ -103,8 +103,7 @@ Public Class UtsAppManager
     ''' nothing.
     ''' </summary>
     Sub BindClientAndApp(client As Net.Sockets.TcpClient, app As UtsApp)
-        Static lockObj As New Object
-        SyncLock lockObj
+        SyncLock _clientDic
             If _clientDic.ContainsKey(client) = False Then
                 _clientDic.Add(client, app)
                 WriteDebugLog($"{_clientDic(client).Name} Connect!")
@@ -117,12 +116,15 @@ Public Class UtsAppManager
     ''' is still returned by GetAllApps. An unknown client is ignored.
     ''' </summary>
     Sub CancelClientBind(client As Net.Sockets.TcpClient)
-        If _clientDic.ContainsKey(client) Then
-            WriteDebugLog($"{_clientDic(client).Name} Disconnect!")
-            _clientDic(client).Status = UtsApp.AppStatus.Closed
-            _clientDic(client).Client = Nothing
-            _clientDic.Remove(client)
-        End If
+        ' The same lock as BindClientAndApp, as clients connect and disconnect on their own threads.
+        SyncLock _clientDic
+            If _clientDic.ContainsKey(client) Then
+                WriteDebugLog($"{_clientDic(client).Name} Disconnect!")
+                _clientDic(client).Status = UtsApp.AppStatus.Closed
+                _clientDic(client).Client = Nothing
+                _clientDic.Remove(client)
+            End If
+        End SyncLock
     End Sub
 
 End Class

@@ -40,8 +40,10 @@ Public Class DbSynchronizer
 
         '上传缓存数据
         remoteDb.BeginTransaction()
+        localDb.BeginTransaction()
         Me.UploadCacheData(remoteDb, localDb)
         remoteDb.CommitTransaction()
+        localDb.CommitTransaction()
         ServiceLog.WriteDebugLog("UploadCacheData Successded!")
 
         '下载公共数据库注册表数据
@@ -129,6 +131,7 @@ Public Class DbSynchronizer
                 Me.DeleteUploadData(localDb, sCacheSN)
             Catch ex As Exception
                 ServiceLog.WriteErrorLog(String.Format("UpdateCacheTable Error:{0}", ex.Message))
+                Throw
             End Try
         Next
     End Sub
@@ -266,10 +269,11 @@ Public Class DbSynchronizer
                     End If
                 End If
                 Me.UpdateVersionTable(localDb, table)
+                localDb.CommitTransaction()
             Catch ex As Exception
                 ServiceLog.WriteErrorLog(String.Format("UpdateTable {0} Error:{1}", table.TableName, ex.Message))
+                localDb.RollbackTransaction()
             End Try
-            localDb.CommitTransaction()
         Next
     End Sub
 
@@ -420,6 +424,7 @@ Public Class DbSynchronizer
             localDb.ExecuteNonQuery(sql)
         Catch ex As Exception
             ServiceLog.WriteErrorLog(String.Format("UpdateVersionTable Error:{0}", ex.Message))
+            Throw
         End Try
     End Sub
 
@@ -559,10 +564,12 @@ Public Class DbSynchronizer
         sql.Append(String.Format("CREATE TABLE If Not Exists [{0}] (", tableName))
 
         For iCol = 0 To destTable.Columns.Count - 1 Step 1
+            ' SQLite allows AutoIncrement only on an integer primary key, whatever the remote type.
+            Dim colType = If(destTable.Columns(iCol).AutoIncrement, DataParam.DataTypeEnum.integer.ToString, ConvertSystemTypeToSqliteType(destTable.Columns(iCol).DataType.Name))
             If iCol = 0 Then
-                sql.Append(String.Format("[{0}]  {1}", destTable.Columns(iCol).ColumnName, ConvertSystemTypeToSqliteType(destTable.Columns(iCol).DataType.Name)))
+                sql.Append(String.Format("[{0}]  {1}", destTable.Columns(iCol).ColumnName, colType))
             Else
-                sql.Append(String.Format(", [{0}]  {1}", destTable.Columns(iCol).ColumnName, ConvertSystemTypeToSqliteType(destTable.Columns(iCol).DataType.Name)))
+                sql.Append(String.Format(", [{0}]  {1}", destTable.Columns(iCol).ColumnName, colType))
             End If
 
             If destTable.Columns(iCol).MaxLength > -1 Then

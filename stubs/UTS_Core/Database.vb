@@ -61,6 +61,12 @@ Namespace Database
             Command.Transaction = Nothing
         End Sub
 
+        Public Sub RollbackTransaction()
+            _trans.Rollback()
+            _trans = Nothing
+            Command.Transaction = Nothing
+        End Sub
+
         ''' <summary>
         ''' A new command on the same connection and transaction.
         ''' </summary>

@@ -22,7 +22,7 @@ Public Class DbSynchronizerTests
         Dim conn = TestDb.NewLocalConnString()
         Using remote = TestDb.Remote(), local = TestDb.Local(conn)
             remote.ExecuteNonQuery("DROP TABLE IF EXISTS uts_customer.T_All, uts_customer.T_New;
-                CREATE TABLE uts_customer.T_All (ID INT NOT NULL AUTO_INCREMENT PRIMARY KEY, Name VARCHAR(20));
+                CREATE TABLE uts_customer.T_All (ID BIGINT NOT NULL AUTO_INCREMENT PRIMARY KEY, Name VARCHAR(20));
                 CREATE TABLE uts_customer.T_New (ID INT NOT NULL AUTO_INCREMENT PRIMARY KEY, Name VARCHAR(20), UpdateTime DATETIME NOT NULL DEFAULT CURRENT_TIMESTAMP);
                 INSERT INTO uts_customer.T_All (Name) VALUES ('a'), ('b');
                 INSERT INTO uts_customer.T_New (Name) VALUES ('x');
@@ -50,6 +50,15 @@ Public Class DbSynchronizerTests
             Assert.Equal("4", TestDb.Scalar(local, "SELECT count(*) FROM T_All"))
             Assert.Equal("y,z", TestDb.Scalar(local, "SELECT group_concat(Name) FROM (SELECT Name FROM T_New ORDER BY ID)"))
             Assert.Equal("2", TestDb.Scalar(local, "SELECT RevisionID FROM SyncList WHERE TableName = 'T_All'"))
+
+            ' A row that can't be read stops the copy; the local table and its revision stay as they were.
+            remote.ExecuteNonQuery("ALTER TABLE uts_customer.T_All ADD COLUMN Made DATETIME;
+                UPDATE uts_customer.T_All SET Made = '0000-00-00' WHERE Name = 'c';
+                UPDATE uts_customer.SyncList SET RevisionID = '3' WHERE TableName = 'T_All'")
+            Sync(conn)
+            Assert.Equal("4", TestDb.Scalar(local, "SELECT count(*) FROM T_All"))
+            Assert.Equal("2", TestDb.Scalar(local, "SELECT RevisionID FROM SyncList WHERE TableName = 'T_All'"))
+            remote.ExecuteNonQuery("DELETE FROM uts_customer.SyncList WHERE TableName = 'T_All'")
         End Using
     End Sub
 

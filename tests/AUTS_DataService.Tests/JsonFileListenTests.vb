@@ -10,11 +10,13 @@ Public Class JsonFileListenTests
                 "{""ProjectName"":""P"",""StationName"":""S"",""SN"":""A1"",""OrderID"":"""",""Log"":""C:\it's""}",
                 "not json",
                 "{""ProjectName"":""Q"",""StationName"":""S"",""SN"":""B1""}",
-                "{""ProjectName"":""P"",""StationName"":""S"",""SN"":""A2"",""Result"":""Pass""}"})
+                "{""ProjectName"":""P"",""StationName"":""S"",""SN"":""A2"",""Result"":""Pass""}",
+                "{""ProjectName"":""P"",""StationName"":""S"",""SN"":""A3"",""Log"":""D:\\b \""q\""""}"})
 
             Assert.True(New JsonFileListen().ReadFile(local, file))
             Assert.Equal("", IO.File.ReadAllText(file))
-            Assert.Equal("A1,A2", TestDb.Scalar(local, "SELECT group_concat(SN) FROM TestLog_3_5"))
+            Assert.Equal("A1,A2,A3", TestDb.Scalar(local, "SELECT group_concat(SN) FROM TestLog_3_5"))
+            Assert.Equal("D:\b ""q""", TestDb.Scalar(local, "SELECT Log FROM TestLog_3_5 WHERE SN = 'A3'"))
             Assert.False(local.ExecuteDataTable("SELECT * FROM TestLog_3_5").Columns.Contains("OrderID"))
 
             ' The queue makes the same table, columns and rows on the remote side.
@@ -24,6 +26,20 @@ Public Class JsonFileListenTests
             Assert.Equal("Pass", TestDb.Scalar(remote, "SELECT Result FROM uts_customer.TestLog_3_5 WHERE SN = 'A2'"))
 
             Assert.ThrowsAny(Of Exception)(Function() New JsonFileListen().ReadFile(local, file & ".missing"))
+
+            ' The task's pass on a local database that can't be opened is logged and leaves the file as it is.
+            IO.File.WriteAllText(file, "{}")
+            Dim localConn = UtsDb.LocalConnString
+            UtsDb.LocalConnString = "Data Source=/nonexistent/uts.db"
+            Try
+                Dim task As New ListenJsonFileServiceTask("F", New Dictionary(Of String, String) From {{"Interval", "0"}, {"Path", file}})
+                task.Start()
+                Threading.Thread.Sleep(300)
+                task.Stop()
+            Finally
+                UtsDb.LocalConnString = localConn
+            End Try
+            Assert.Equal("{}", IO.File.ReadAllText(file))
         End Using
     End Sub
 End Class
