@@ -246,16 +246,16 @@ Public Class DbSynchronizer
     ''' 更新表到本地数据库
     ''' </summary>
     Private Sub UpdateTables(remoteDb As DbExecutor, localDb As DbExecutor, dbName As String, tables As List(Of SyncTableScheme))
-        Dim tmbNow As DateTime
+        Dim remoteNow As DateTime
         Try
-            tmbNow = CDate(remoteDb.ExecuteScalar("select current_timestamp()"))
+            remoteNow = CDate(remoteDb.ExecuteScalar("select current_timestamp()"))
         Catch ex As Exception
             ServiceLog.WriteErrorLog(String.Format("Get DB System Time Error:{0}", ex.Message))
             Return
         End Try
 
         For Each table In tables
-            table.NowSyncTime = tmbNow.ToString("yyyy-MM-dd HH:mm:ss")
+            table.NowSyncTime = remoteNow.ToString("yyyy-MM-dd HH:mm:ss")
             '更新表数据
             localDb.BeginTransaction()
             Try
