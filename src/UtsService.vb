@@ -240,7 +240,7 @@ Public Class UtsService
             While ReadAll(stream, head, 0)
                 Dim packet(5 + BitConverter.ToUInt16(head, UtsWebPacket.PacketBits.ParamLength)) As Byte
                 head.CopyTo(packet, 0)
-                If Not ReadAll(stream, packet, 6) Then Exit While
+                If Not ReadAll(stream, packet, UtsWebPacket.PacketBits.Param) Then Exit While
                 Try
                     _packet.CheckPacket(packet)
                 Catch ex As Exception
@@ -254,7 +254,7 @@ Public Class UtsService
                 ' One command at a time: the clients share the task list.
                 SyncLock _tasks
                     Try
-                        reply = RunCommand(client, sn, cmd, Text.Encoding.UTF8.GetString(packet, 6, packet.Length - 6))
+                        reply = RunCommand(client, sn, cmd, Text.Encoding.UTF8.GetString(packet, UtsWebPacket.PacketBits.Param, packet.Length - UtsWebPacket.PacketBits.Param))
                     Catch ex As Exception
                         reply = $"Error:{ex.Message}"
                     End Try

@@ -121,7 +121,7 @@ Public Class UtsWebPacket
         End If
 
         ' A 9-byte packet must declare a parameter length of 3.
-        Dim srcParamLen As Integer = packet.Length - 6
+        Dim srcParamLen As Integer = packet.Length - PacketBits.Param
         If BitConverter.ToInt16(packet, PacketBits.ParamLength) <> srcParamLen Then
             Throw New Exception(String.Format("Invalid Packet Lengnt!Src:{0} Dest:{1}", packet(PacketBits.ParamLength), srcParamLen))
         End If

@@ -14,7 +14,7 @@ Public Class UtsServiceTests
             Assert.True(packet.CheckPacket(answer))
             If answer(5) = cmd Then
                 Assert.Equal(request(1), answer(1))
-                Return Text.Encoding.UTF8.GetString(answer, 6, answer.Length - 6)
+                Return Text.Encoding.UTF8.GetString(answer, UtsWebPacket.PacketBits.Param, answer.Length - UtsWebPacket.PacketBits.Param)
             End If
         Loop
     End Function
