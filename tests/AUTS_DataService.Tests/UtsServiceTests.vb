@@ -9,11 +9,11 @@ Public Class UtsServiceTests
         client.GetStream().Write(request, 0, request.Length)
         Dim reader As New BinaryReader(client.GetStream())
         Do
-            Dim head = reader.ReadBytes(6)
-            Dim answer = head.Concat(reader.ReadBytes(BitConverter.ToUInt16(head, 2))).ToArray
+            Dim head = reader.ReadBytes(UtsWebPacket.PacketBits.Param)
+            Dim answer = head.Concat(reader.ReadBytes(BitConverter.ToUInt16(head, UtsWebPacket.PacketBits.ParamLength))).ToArray
             Assert.True(packet.CheckPacket(answer))
-            If answer(5) = cmd Then
-                Assert.Equal(request(1), answer(1))
+            If answer(UtsWebPacket.PacketBits.Command) = cmd Then
+                Assert.Equal(request(UtsWebPacket.PacketBits.SerialNumber), answer(UtsWebPacket.PacketBits.SerialNumber))
                 Return Text.Encoding.UTF8.GetString(answer, UtsWebPacket.PacketBits.Param, answer.Length - UtsWebPacket.PacketBits.Param)
             End If
         Loop
@@ -50,7 +50,7 @@ Public Class UtsServiceTests
 
                 ' A packet with a bad check value is dropped; the next one is answered.
                 Dim bad = packet.FillPacket(UtsWebPacket.Commands.Heartbeat, New Byte() {})
-                bad(4) = CByte((bad(4) + 1) And &HFF)
+                bad(UtsWebPacket.PacketBits.CheckValue) = CByte((bad(UtsWebPacket.PacketBits.CheckValue) + 1) And &HFF)
                 client.GetStream().Write(bad, 0, bad.Length)
                 Assert.Equal("1", Ask(client, packet, UtsWebPacket.Commands.Heartbeat, ""))
             End Using
